@@ -290,12 +290,12 @@ Public Class Form1
             Cam.Rotate((mouse_mvt.X * Me.speed_rot), (mouse_mvt.Y * Me.speed_rot), 0)
 
             If Input.Key(eKeyboard.Key_OEM_M2) Then
-                Me.speed_cam -= 1
-                If Me.speed_cam < 1 Then Me.speed_cam = 1
+                Me.speed_camDef -= 1
+                If Me.speed_camDef < 1 Then Me.speed_camDef = 1
             End If
 
             If Input.Key(eKeyboard.Key_OEM_PERIOD) Then
-                Me.speed_cam += 1
+                Me.speed_camDef += 1
             End If
 
         End If
