@@ -50,6 +50,13 @@ Public Module Tools
         Return New Vector3(a.X - b.X, a.Y - b.Y, a.Z - b.Z)
     End Function
 
+    ''' <summary>The item kept under name; Nothing when there is none.</summary>
+    Friend Function Find(Of T)(ByVal items As Dictionary(Of String, T), ByVal name As String) As T
+        Dim found As T = Nothing
+        items.TryGetValue(name, found)
+        Return found
+    End Function
+
     ''' <summary>v at the given length; a zero vector stays zero.</summary>
     Friend Function Resize(ByVal v As Vector3, ByVal length As Single) As Vector3
         Dim l As Single = CSng(Math.Sqrt(Dot(v, v)))
@@ -117,7 +124,8 @@ Public Class TZEngine
     Public ReadOnly Property Viewport_Height As Integer
 
     Public Sub Init(ByVal handle As IntPtr, ByVal fullScreen As Boolean, ByVal aa As eAA)
-        Init_Reset(handle, Not fullScreen, Control.FromHandle(handle).ClientSize.Width, Control.FromHandle(handle).ClientSize.Height, True, eBits.Bit32, aa)
+        Dim client As Size = Control.FromHandle(handle).ClientSize
+        Init_Reset(handle, Not fullScreen, client.Width, client.Height, True, eBits.Bit32, aa)
         TZInput.GetInstance.Hook(mWindow)
         ' The caller's Load handler never returns, and Mono maps a window only after Load: map it here.
         Dim xplat As Type = GetType(Control).Assembly.GetType("System.Windows.Forms.XplatUI")

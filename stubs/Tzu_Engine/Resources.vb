@@ -53,9 +53,7 @@ Namespace Mesh
 
         ''' <summary>Nothing when no mesh has that name.</summary>
         Public Function GetMesh(ByVal name As String) As TZMesh
-            Dim found As TZMesh = Nothing
-            mMeshes.TryGetValue(name, found)
-            Return found
+            Return Find(mMeshes, name)
         End Function
     End Class
 
@@ -85,9 +83,7 @@ Namespace Texture
 
         ''' <summary>Nothing when no texture has that name.</summary>
         Public Function GetTexture(ByVal name As String) As TZTexture
-            Dim found As TZTexture = Nothing
-            Textures.TryGetValue(name, found)
-            Return found
+            Return Find(Textures, name)
         End Function
 
         Public Function Create_TextureTarget(ByVal width As Integer, ByVal height As Integer, ByVal name As String, ByVal format As eTexFormat) As TZTexture
@@ -134,9 +130,7 @@ Namespace Shader
 
         ''' <summary>Nothing when no shader has that name.</summary>
         Public Function GetShader(ByVal name As String) As TZShader
-            Dim found As TZShader = Nothing
-            Shaders.TryGetValue(name, found)
-            Return found
+            Return Find(Shaders, name)
         End Function
     End Class
 

@@ -60,7 +60,7 @@ Public Class TZMapTests
     End Sub
 
     <Fact>
-    Public Sub A_map_with_bare_LF_line_endings_is_one_line_and_loads_nothing()
+    Public Sub A_map_with_bare_LF_line_endings_is_one_line_and_fails_before_loading_anything()
         Dim file As String = IO.Path.GetTempFileName
         IO.File.WriteAllText(file, "Textures\lf_only" & vbLf & "File:lf.dds" & vbLf)
         Assert.Throws(Of IndexOutOfRangeException)(Function() New TZMap(file, Media))
