@@ -102,7 +102,6 @@ Public Class TZEngine
 
     Private mWindow As Control
     Private mBackBuffer As Bitmap
-    Private ReadOnly mFont As Font = Control.DefaultFont
     Private ReadOnly mClock As Stopwatch = Stopwatch.StartNew
     Private mLastFrame, mFpsStart As Double
     Private mFrames, mScroll As Integer
@@ -178,13 +177,13 @@ Public Class TZEngine
     ''' <summary>Draws the overlay, shows the backbuffer, waits for the next 1/60 s and moves the input on.</summary>
     Public Sub Render_End()
         Using g As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(mBackBuffer)
-            If Display_FPS Then g.DrawString(FramePerSecond & " FPS", mFont, Brushes.Yellow, 2, 2)
+            If Display_FPS Then g.DrawString(FramePerSecond & " FPS", Control.DefaultFont, Brushes.Yellow, 2, 2)
             If Display_Console Then
                 Dim shown As New List(Of String)(mLines)
                 shown.Add("> " & mInputLine)
                 Dim first As Integer = Math.Max(0, shown.Count - Console_MaxLine - mScroll)
                 For i As Integer = first To Math.Min(shown.Count, first + Console_MaxLine) - 1
-                    g.DrawString(shown(i), mFont, Brushes.White, 2, 18 * (i - first + 1))
+                    g.DrawString(shown(i), Control.DefaultFont, Brushes.White, 2, 18 * (i - first + 1))
                 Next
             End If
         End Using
