@@ -15,7 +15,7 @@ Namespace Scene
         Public Physic_Gravity, Physic_SpeedVel, Physic_OffsetHeight As Single
         ''' <summary>Direction of travel; its length does not matter.</summary>
         Public Physic_Total_Rot As Vector3
-        Friend FieldOfView As Single = 75, Aspect As Single = 4 / 3, Near As Single = 0.1, Far As Single = 1000
+        Friend FieldOfView, Aspect, Near, Far As Single
 
         Public Sub New(ByVal name As String)
         End Sub
@@ -61,7 +61,6 @@ Namespace Scene
 
         ''' <summary>Moves the camera by its normalised direction of travel times its speed and the step.</summary>
         Public Sub Physics_Update(ByVal timeStep As Single)
-            If mBody Is Nothing Then Exit Sub
             mBody.Position += Resize(mBody.Physic_Total_Rot, mBody.Physic_SpeedVel * timeStep)
         End Sub
 
@@ -70,7 +69,6 @@ Namespace Scene
         Public Sub Render()
             Dim cam As TZCamera = TZEngine.GetInstance.Camera
             Dim target As Bitmap = TZEngine.GetInstance.Target
-            If cam Is Nothing Then Exit Sub
             Dim right As Vector3 = Resize(New Vector3(cam.Look.Z, 0, -cam.Look.X), 1)
             Dim up As New Vector3(cam.Look.Y * right.Z - cam.Look.Z * right.Y, cam.Look.Z * right.X - cam.Look.X * right.Z, cam.Look.X * right.Y - cam.Look.Y * right.X)
             Dim tanHalf As Double = Math.Tan(cam.FieldOfView * Math.PI / 360)
