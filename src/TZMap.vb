@@ -285,6 +285,9 @@ Public Class TZMap
             Dim spawn_name, spawn_dest_map, spawn_dest_spawn As String
             Dim spawn_angle(), spawn_position() As String
 
+            ' Only the first spawn is kept; the camera starts there.
+            If mFirst_Spawn IsNot Nothing Then Exit Sub
+
             spawn_name = Split(Line_value, "\")(1)
             mFirst_Spawn = New Scene.TZSpawn(spawn_name)
 

@@ -5,7 +5,7 @@ Public Class TZMapTests
     Private Shared ReadOnly Map As New TZMap(IO.Path.Combine(Media, "map", "cross_tube4.ema"), Media)
 
     <Fact>
-    Public Sub The_map_loads_meshes_materials_texture_maps_the_spawn_and_lights_keeping_the_first()
+    Public Sub The_map_loads_meshes_materials_texture_maps_spawns_and_lights_keeping_the_first_of_each()
         Dim tube As Mesh.TZMesh = Map.GetMesh("cross_tube.x (0)")
         Assert.Equal(New Vector3(10, 0, -10), tube.Position)
         Assert.Equal(New Vector3(0, 45, 0), tube.Angles)
@@ -23,6 +23,7 @@ Public Class TZMapTests
         Assert.Same(Map.GetTexture("stone"), m.DiffuseMap)
         Assert.Same(Map.GetTexture("stone_normal"), m.NormalMap)
         Assert.Same(Map.GetTexture("metal_gloss"), m.GlossMap)
+        ' The map holds two spawns, and the camera starts at the first.
         Assert.Equal(New Vector3(0, 5, 0), Map.Cam_Position)
         Dim lamp As Light.TZLight = First_Light(Map)
         Assert.Equal(50, lamp.Range)
