@@ -53,11 +53,9 @@ Namespace Graphics
         End Sub
     End Class
 
+    ''' <summary>The stand-in draws its text in the default font, so this keeps nothing.</summary>
     Public Class TZText
-        Private ReadOnly mFont As Font
-
         Public Sub New(ByVal fontName As String, ByVal size As Single, ByVal style As FontStyle)
-            mFont = New Font(fontName, size, style)
         End Sub
     End Class
 
