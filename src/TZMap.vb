@@ -11,11 +11,9 @@ Public Class TZMap
 
 
     Public Sub New(ByVal Filename As String, ByVal Media_Path As String)
-        MyBase.New()
-
         ' charge le ficier map
         Dim objReader As System.IO.StreamReader
-        Dim sLine, fileTxt As String
+        Dim fileTxt As String
 
         objReader = New System.IO.StreamReader(Filename)
         fileTxt = objReader.ReadToEnd()
@@ -168,7 +166,6 @@ Public Class TZMap
                 Dim meshAngles(), meshPosition(), meshScale(), meshType As String
                 Dim Mesh As Mesh.TZMesh
 
-                meshName = Nothing
                 ' The text before " (" is the file to load and the full part is the mesh name, so
                 ' "Meshs\chair (3)" loads "chair" under the name "chair (3)".
                 meshName = Split(Line_meshs(1), " (")(0)
@@ -207,7 +204,7 @@ Public Class TZMap
                 Dim submeshid As Integer
                 Dim subMesh As Mesh.TZMesh
 
-                Dim Value_int, spec_pow As Integer
+                Dim spec_pow As Integer
 
                 subMesh = GetMesh(Line_meshs(1))
 
@@ -233,7 +230,7 @@ Public Class TZMap
                 subMesh.Material(submeshid).Emissive = Color.FromArgb(Val(SubMeshEmissive(0)), Val(SubMeshEmissive(1)), Val(SubMeshEmissive(2)), Val(SubMeshEmissive(3)))
 
                 subMesh.Material(submeshid).Specular = Color.FromArgb(Val(SubMeshSpecular(0)), Val(SubMeshSpecular(1)), Val(SubMeshSpecular(2)), Val(SubMeshSpecular(3)))
-                subMesh.Material(submeshid).SpecularSharpness = CInt(spec_pow)
+                subMesh.Material(submeshid).SpecularSharpness = spec_pow
 
                 spec_pow = 40
                 subMesh.Material(submeshid).Specular_Enable = True
@@ -282,7 +279,7 @@ Public Class TZMap
 
         ' spawn
         ElseIf Line_value.IndexOf("Spawns\") > -1 Then
-            Dim spawn_name, spawn_dest_map, spawn_dest_spawn As String
+            Dim spawn_name As String
             Dim spawn_angle(), spawn_position() As String
 
             ' Only the first spawn is kept; the camera starts there.
@@ -316,7 +313,6 @@ Public Class TZMap
 
 
             ' lit la suite
-            Dim ambi, diff, spec, pos, dir As String
             Dim ambi_ar(), diff_ar(), spec_ar(), pos_ar(), dir_ar() As String
             Dim type As String
 
