@@ -364,10 +364,10 @@ Public Class TZMap
 
 #Region "Load Manager"
 
-    Public Function Load_Mesh(ByVal FilName As String, ByVal name As String) As Mesh.TZMesh
+    Public Function Load_Mesh(ByVal FileName As String, ByVal name As String) As Mesh.TZMesh
         Dim loadedMesh As Mesh.TZMesh
 
-        loadedMesh = Mesh.TZMeshManager.GetInstance.Load(FilName, name)
+        loadedMesh = Mesh.TZMeshManager.GetInstance.Load(FileName, name)
         index_mesh += 1
 
         Return loadedMesh
