@@ -23,7 +23,7 @@ Public Class TZMap
         objReader = Nothing
 
 
-        'crï¿½e et ajoute a la scene
+        'crée et ajoute a la scene
         mScene = New Scene.TZScene("scene01")
         Load(fileTxt, Media_Path)
 
@@ -308,7 +308,7 @@ Public Class TZMap
             light_Name = line_light(1)
             Light = New Light.TZLight(light_Name, False)
 
-            ' inite la 1er lumiï¿½re
+            ' inite la 1er lumière
             If index_light = 0 Then first_light = Light
 
 
