@@ -266,11 +266,7 @@ Public Class Form1
 
             Else
                 mRunning = False
-                If Input.Key(eKeyboard.Key_Q) Or Input.Key(eKeyboard.Key_D) Then
-                    Me.speed_cam = Me.speed_camDef
-                Else
-                    Me.speed_cam = Me.speed_camDef
-                End If
+                Me.speed_cam = Me.speed_camDef
             End If
 
 
